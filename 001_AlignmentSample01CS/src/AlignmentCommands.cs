@@ -5,7 +5,6 @@ using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.AutoCAD.EditorInput;
 using Autodesk.Civil.ApplicationServices;
 using Autodesk.Civil.Land.DatabaseServices;
-using Autodesk.AutoCAD.LayerManager;
 using Autodesk.AutoCAD.Geometry;
 
 namespace AlignmentSample01_CS
