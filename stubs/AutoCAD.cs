@@ -24,12 +24,12 @@ namespace Autodesk.AutoCAD.Runtime
 
 namespace Autodesk.AutoCAD.Geometry
 {
+    /// <summary>A point; the stand-in works in plan, so its height is not kept.</summary>
     public struct Point3d
     {
-        public Point3d(double x, double y, double z) { X = x; Y = y; Z = z; }
+        public Point3d(double x, double y, double z) { X = x; Y = y; }
         public double X { get; }
         public double Y { get; }
-        public double Z { get; }
     }
 }
 

@@ -14,9 +14,17 @@ namespace Autodesk.Civil
 
 namespace Autodesk.Civil.ApplicationServices
 {
+    using Autodesk.Civil.Land.DatabaseServices.Styles;
+
     public class CivilDocument
     {
         internal Database Database;
+        public CivilStyles Styles => new CivilStyles { AlignmentStyles = new AlignmentStyleCollection(Database) };
+    }
+
+    public class CivilStyles
+    {
+        public AlignmentStyleCollection AlignmentStyles { get; internal set; }
     }
 
     public static class CivilApplication
@@ -31,8 +39,8 @@ namespace Autodesk.Civil.Land.DatabaseServices
 
     public enum AlignmentEntityType { Line, Arc, Spiral }
     public enum CurveParamType { Radius }
-    public enum CurveType { FreeCurve }
-    public enum SpiralCurveType { OutCurve }
+    public enum CurveType { FreeCurve, PI_Curve }
+    public enum SpiralCurveType { OutCurve, AsymCubicDoubleCurve_Out }
 
     public class PolylineOptions
     {
@@ -192,5 +200,53 @@ namespace Autodesk.Civil.Land.DatabaseServices
             }
             return Math.Sqrt(x * x + y * y);
         }
+    }
+}
+
+namespace Autodesk.Civil.Land.DatabaseServices.Styles
+{
+    using Autodesk.AutoCAD.Colors;
+
+    public enum AlignmentDisplayStyleType { Text, Rail, Geometry }
+
+    /// <summary>The drawing's alignment styles, found by name.</summary>
+    public class AlignmentStyleCollection
+    {
+        readonly Database db;
+        internal AlignmentStyleCollection(Database db) { this.db = db; }
+
+        public ObjectId Item(string name)
+        {
+            foreach (DBObject obj in db.Objects.Values)
+            {
+                if (obj is AlignmentStyle && obj.Name == name) return obj.Id;
+            }
+            throw new Exception("No alignment style is named " + name);
+        }
+
+        public ObjectId Add(string name) => db.Add(new AlignmentStyle { Name = name });
+    }
+
+    public class AlignmentStyle : DBObject
+    {
+        internal readonly Dictionary<AlignmentDisplayStyleType, DisplayStyle> Model = new Dictionary<AlignmentDisplayStyleType, DisplayStyle>(), Plan = new Dictionary<AlignmentDisplayStyleType, DisplayStyle>();
+
+        public DisplayStyle GetDisplayStyleModel(AlignmentDisplayStyleType type) => Of(Model, type);
+        public DisplayStyle GetDisplayStylePlan(AlignmentDisplayStyleType type) => Of(Plan, type);
+        public bool EnableRadiusSnap { get; set; }
+        public double RadiusSnapValue { get; set; }
+
+        static DisplayStyle Of(Dictionary<AlignmentDisplayStyleType, DisplayStyle> view, AlignmentDisplayStyleType type)
+        {
+            if (!view.TryGetValue(type, out DisplayStyle style)) view[type] = style = new DisplayStyle();
+            return style;
+        }
+    }
+
+    /// <summary>How one part of an alignment shows in one view; a new one is shown, in no set color.</summary>
+    public class DisplayStyle
+    {
+        public bool Visible { get; set; } = true;
+        public Color Color { get; set; }
     }
 }
