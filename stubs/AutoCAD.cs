@@ -2,6 +2,7 @@
 // the plug-ins call. It is not the host and draws nothing.
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Runtime.CompilerServices;
 
 [assembly: InternalsVisibleTo("AlignmentSample01CS.Tests")]
@@ -87,6 +88,9 @@ namespace Autodesk.AutoCAD.DatabaseServices
             Current?.Undo.Add(() => Objects.Remove(obj.Id.Handle));
             return obj.Id;
         }
+
+        /// <summary>The object of this kind with this name, or null.</summary>
+        internal T Named<T>(string name) where T : DBObject => Objects.Values.OfType<T>().FirstOrDefault(o => o.Name == name);
 
         internal void Erase(ObjectId id)
         {

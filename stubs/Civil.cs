@@ -58,12 +58,14 @@ namespace Autodesk.Civil.Land.DatabaseServices
 
         /// <summary>Adds an empty alignment; its name must be new to the drawing.</summary>
         public static ObjectId Create(CivilDocument document, string alignmentName, string siteName, string layerName, string styleName, string labelSetName)
+            => Add(document.Database, alignmentName).Id;
+
+        static Alignment Add(Database db, string alignmentName)
         {
-            foreach (DBObject obj in document.Database.Objects.Values)
-            {
-                if (obj is Alignment && obj.Name == alignmentName) throw new Exception("An alignment named " + alignmentName + " already exists");
-            }
-            return document.Database.Add(new Alignment { Name = alignmentName });
+            if (db.Named<Alignment>(alignmentName) != null) throw new Exception("An alignment named " + alignmentName + " already exists");
+            var alignment = new Alignment { Name = alignmentName };
+            db.Add(alignment);
+            return alignment;
         }
 
         /// <summary>Makes an alignment of the polyline's segments, with an arc at each bend if asked.</summary>
@@ -71,8 +73,8 @@ namespace Autodesk.Civil.Land.DatabaseServices
         {
             document.Database.Objects.TryGetValue(polylineOptions.PlineId.Handle, out DBObject obj);
             if (!(obj is Polyline pline)) throw new Exception("PlineId names no polyline");
-            ObjectId id = Create(document, alignmentName, siteName, layerName, styleName, labelSetName);
-            AlignmentEntityCollection entities = ((Alignment)document.Database.Objects[id.Handle]).Entities;
+            Alignment alignment = Add(document.Database, alignmentName);
+            AlignmentEntityCollection entities = alignment.Entities;
             List<Point3d> v = pline.Vertices;
             Point3d start = v[0];
             for (int i = 1; i < v.Count; i++)
@@ -92,7 +94,7 @@ namespace Autodesk.Civil.Land.DatabaseServices
                 start = next;
             }
             if (polylineOptions.EraseExistingEntities) document.Database.Erase(polylineOptions.PlineId);
-            return id;
+            return alignment.Id;
         }
     }
 
@@ -215,14 +217,7 @@ namespace Autodesk.Civil.Land.DatabaseServices.Styles
         readonly Database db;
         internal AlignmentStyleCollection(Database db) { this.db = db; }
 
-        public ObjectId Item(string name)
-        {
-            foreach (DBObject obj in db.Objects.Values)
-            {
-                if (obj is AlignmentStyle && obj.Name == name) return obj.Id;
-            }
-            throw new Exception("No alignment style is named " + name);
-        }
+        public ObjectId Item(string name) => (db.Named<AlignmentStyle>(name) ?? throw new Exception("No alignment style is named " + name)).Id;
 
         public ObjectId Add(string name) => db.Add(new AlignmentStyle { Name = name });
     }

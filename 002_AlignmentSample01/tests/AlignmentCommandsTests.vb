@@ -91,8 +91,9 @@ Public Class AlignmentCommandsTests
         Run(Pline & "CrAlign" & vbLf & "1" & vbLf & "AlignEntityProp" & vbLf & "2" & vbLf)
 
         Dim r As Double = Alignment.DefaultCurveRadius, arc As Double = r * Math.PI / 2
-        Assert.Equal({"Line", "ARC", "Line", "ARC", "Line"}, Listed().Select(Function(e) e.Item1))
-        Assert.Equal({100 - r, arc, 100 - 2 * r, arc, 100 - r}.Select(Function(l) Math.Round(l, 6)), Listed().Select(Function(e) Math.Round(e.Item2, 6)))
+        Dim entities = Listed()
+        Assert.Equal({"Line", "ARC", "Line", "ARC", "Line"}, entities.Select(Function(e) e.Item1))
+        Assert.Equal({100 - r, arc, 100 - 2 * r, arc, 100 - r}.Select(Function(l) Math.Round(l, 6)), entities.Select(Function(e) Math.Round(e.Item2, 6)))
     End Sub
 
     <Fact>
@@ -100,10 +101,11 @@ Public Class AlignmentCommandsTests
         Run("CreateAlignmentByLayout" & vbLf & "CreateAlignmentByLayout" & vbLf & "AlignEntityProp" & vbLf & "1" & vbLf)
 
         Assert.Equal("Alignment_ByLayout", Assert.Single(Drawing()).Name)
-        Assert.Equal({"Line", "ARC", "Line", "ARC", "Spiral"}, Listed().Select(Function(e) e.Item1))
-        Assert.Equal(Math.Sqrt((1662.3295 - 1649.0112) ^ 2 + (1370.5427 - 1373.0668) ^ 2), Listed()(0).Item2, 9)
-        Assert.Equal(Math.Sqrt((1686.6663 - 1673.2168) ^ 2 + (1323.4611 - 1361.2231) ^ 2), Listed()(2).Item2, 9)
-        Assert.All(Listed(), Sub(e) Assert.True(e.Item2 > 0))
+        Dim entities = Listed()
+        Assert.Equal({"Line", "ARC", "Line", "ARC", "Spiral"}, entities.Select(Function(e) e.Item1))
+        Assert.Equal(Math.Sqrt((1662.3295 - 1649.0112) ^ 2 + (1370.5427 - 1373.0668) ^ 2), entities(0).Item2, 9)
+        Assert.Equal(Math.Sqrt((1686.6663 - 1673.2168) ^ 2 + (1323.4611 - 1361.2231) ^ 2), entities(2).Item2, 9)
+        Assert.All(entities, Sub(e) Assert.True(e.Item2 > 0))
     End Sub
 
 End Class
