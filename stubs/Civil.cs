@@ -40,7 +40,7 @@ namespace Autodesk.Civil.Land.DatabaseServices
     public enum AlignmentEntityType { Line, Arc, Spiral }
     public enum CurveParamType { Radius }
     public enum CurveType { FreeCurve, PI_Curve }
-    public enum SpiralCurveType { OutCurve, AsymCubicDoubleCurve_Out }
+    public enum SpiralCurveType { OutCurve }
 
     public class PolylineOptions
     {

@@ -54,6 +54,10 @@ namespace AlignmentSample01_CS
                     // Without this commit the disposal below rolls the transaction back.
                     tr.Commit();
                 }
+                catch (Autodesk.AutoCAD.Runtime.Exception ex)
+                {
+                    ed.WriteMessage(ex.Message);
+                }
                 finally { if (tr != null) tr.Dispose(); }
             }
         }
@@ -183,11 +187,12 @@ namespace AlignmentSample01_CS
 
                 tr.Commit();
             }
-            catch (System.Exception)
+            catch (System.Exception ex)
             {
                 // Any failure while adding entities discards the whole alignment rather than
                 // committing part of it.
                 if (tr != null) tr.Abort(); //Abort The Transaction
+                ed.WriteMessage(ex.Message);
             }
             finally { if (tr != null) tr.Dispose(); }
         }

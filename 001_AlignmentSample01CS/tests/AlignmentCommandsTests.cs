@@ -66,13 +66,14 @@ namespace AlignmentSample01_CS.Tests
         }
 
         [Fact]
-        public void CancelledOrWrongPicksEndTheCommandsAndLeaveTheDrawing()
+        public void CancelledOrWrongPicksAndRefusalsEndTheCommands()
         {
-            string output = Run(Pline + "CrAlign\n\nAlignEntityProp\n\nAlignEntityProp\n1\n");
+            string output = Run(Pline + "CrAlign\n\nAlignEntityProp\n\nAlignEntityProp\n1\nCrAlign\n1\n" + Pline + "CrAlign\n3\n");
 
             Assert.Contains("Exiting, Try Again", output);
             Assert.Equal(2, output.Split('\n').Count(l => l == "Existing, Try again"));
-            Assert.IsType<Polyline>(Assert.Single(Drawing));
+            Assert.Contains("An alignment named Test_Alignment already exists", output.Split('\n'));
+            Assert.Equal(new[] { "Alignment", "Polyline" }, Drawing.Select(o => o.GetType().Name));
         }
     }
 }

@@ -147,8 +147,12 @@ Public Class AlignmentCommands
             mAlignmentId = mPromptEntityResult.ObjectId
 
             Dim mAlignment As Autodesk.Civil.Land.DatabaseServices.Alignment
-            ' The picked object must be an alignment for this assignment to work.
-            mAlignment = tr.GetObject(mAlignmentId, OpenMode.ForRead)
+            ' A picked object that is not an alignment ends the command like a cancelled pick.
+            mAlignment = TryCast(tr.GetObject(mAlignmentId, OpenMode.ForRead), Autodesk.Civil.Land.DatabaseServices.Alignment)
+            If mAlignment Is Nothing Then
+                ed.WriteMessage("Exiting! Try Again !")
+                Exit Sub
+            End If
 
             Dim aEnt As Autodesk.Civil.Land.DatabaseServices.AlignmentEntity
             ' The count is 1-based and follows the order of Entities, so it is the entity's
@@ -232,13 +236,14 @@ Public Class AlignmentCommands
             ' The spiral is chained to the floating arc and begins at the same startPnt3, so the
             ' arc must be added first.
             mAlignment.Entities.AddFixedSpiral(aSpiral.EntityId, startPnt3, midSPnt, _
-                                               50.0, 30.0, Autodesk.Civil.Land.DatabaseServices.SpiralCurveType.AsymCubicDoubleCurve_Out, False, Autodesk.Civil.SpiralType.Clothoid)
+                                               50.0, 30.0, Autodesk.Civil.Land.DatabaseServices.SpiralCurveType.OutCurve, False, Autodesk.Civil.SpiralType.Clothoid)
 
             tr.Commit()
         Catch ex As System.Exception
             If tr IsNot Nothing Then
                 tr.Abort()
             End If
+            ed.WriteMessage("Exception Message is  : " + ex.Message.ToString())
         Finally
             If tr IsNot Nothing Then
                 tr.Dispose()

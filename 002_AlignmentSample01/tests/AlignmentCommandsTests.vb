@@ -76,10 +76,10 @@ Public Class AlignmentCommandsTests
     <Fact>
     Public Sub CancelledPicksAndRefusalsEndTheCommands()
         Dim output As String = Run(Pline & "CrAlign" & vbLf & "1" & vbLf & "CrAlign" & vbLf & vbLf & "AlignEntityProp" & vbLf & vbLf &
-                                   "CrAlign" & vbLf & "2" & vbLf & Pline & "CrAlign" & vbLf & "3" & vbLf)
+                                   "CrAlign" & vbLf & "2" & vbLf & Pline & "CrAlign" & vbLf & "3" & vbLf & "AlignEntityProp" & vbLf & "3" & vbLf)
 
         Dim lines As String() = output.Split(CChar(vbLf))
-        Assert.Equal(2, lines.Count(Function(l) l = "Exiting! Try Again !"))
+        Assert.Equal(3, lines.Count(Function(l) l = "Exiting! Try Again !"))
         Assert.Contains("Exception Message is  : PlineId names no polyline", lines)
         Assert.Contains("Exception Message is  : An alignment named Test_Alignment already exists", lines)
         Assert.Equal({"Alignment", "Polyline"}, Drawing().Select(Function(o) o.GetType().Name))
