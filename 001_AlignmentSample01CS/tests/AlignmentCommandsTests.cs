@@ -70,9 +70,10 @@ namespace AlignmentSample01_CS.Tests
         {
             string output = Run(Pline + "CrAlign\n\nAlignEntityProp\n\nAlignEntityProp\n1\nCrAlign\n1\n" + Pline + "CrAlign\n3\n");
 
+            string[] lines = output.Split('\n');
             Assert.Contains("Exiting, Try Again", output);
-            Assert.Equal(2, output.Split('\n').Count(l => l == "Existing, Try again"));
-            Assert.Contains("An alignment named Test_Alignment already exists", output.Split('\n'));
+            Assert.Equal(2, lines.Count(l => l == "Existing, Try again"));
+            Assert.Contains("An alignment named Test_Alignment already exists", lines);
             Assert.Equal(new[] { "Alignment", "Polyline" }, Drawing.Select(o => o.GetType().Name));
         }
     }
