@@ -226,16 +226,15 @@ Public Class AlignmentCommands
 
             Dim startPnt3 As Point3d = New Point3d(1694.4137, 1308.6496, 0.0000)
 
-            ' This holds the arc that AddFloatingCurve returns, despite the name.
-            Dim aSpiral As Autodesk.Civil.Land.DatabaseServices.AlignmentArc = Nothing
+            Dim aFloatingArc As Autodesk.Civil.Land.DatabaseServices.AlignmentArc = Nothing
             ' The floating curve is attached to aLine2 and passes through startPnt3, so it must be
             ' added after aLine2.
-            aSpiral = mAlignment.Entities.AddFloatingCurve(aLine2.EntityId, startPnt3, 60, False, Autodesk.Civil.Land.DatabaseServices.CurveType.PI_Curve)
+            aFloatingArc = mAlignment.Entities.AddFloatingCurve(aLine2.EntityId, startPnt3, 60, False, Autodesk.Civil.Land.DatabaseServices.CurveType.PI_Curve)
 
             Dim midSPnt As Point3d = New Point3d(1710.0000, 1290.0000, 0.0000)
             ' The spiral is chained to the floating arc and begins at the same startPnt3, so the
             ' arc must be added first.
-            mAlignment.Entities.AddFixedSpiral(aSpiral.EntityId, startPnt3, midSPnt, _
+            mAlignment.Entities.AddFixedSpiral(aFloatingArc.EntityId, startPnt3, midSPnt, _
                                                50.0, 30.0, Autodesk.Civil.Land.DatabaseServices.SpiralCurveType.OutCurve, False, Autodesk.Civil.SpiralType.Clothoid)
 
             tr.Commit()
